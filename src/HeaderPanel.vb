@@ -116,6 +116,10 @@ Friend NotInheritable Class HeaderPanel
     Private Function ScaleI(v As Integer) As Integer
         ' Converts 96-DPI design pixels to device pixels. At 144 DPI, 22 becomes 33. Font
         ' sizes are in points and do not pass through this.
-        Return CInt(v * (DeviceDpi / 96.0))
+        ' Control.DeviceDpi is missing from Mono's Windows Forms, so the DPI is read from a
+        ' Graphics of this control.
+        Using g = CreateGraphics()
+            Return CInt(v * (g.DpiX / 96.0))
+        End Using
     End Function
 End Class

@@ -209,8 +209,8 @@ Friend NotInheritable Class InstallEngine
     End Sub
 
     Public Shared Function Sha256File(filePath As String) As String
-        Using fs = File.OpenRead(filePath)
-            Return Convert.ToHexString(SHA256.HashData(fs)).ToLowerInvariant()
+        Using fs = File.OpenRead(filePath), sha = SHA256.Create()
+            Return BitConverter.ToString(sha.ComputeHash(fs)).Replace("-", "").ToLowerInvariant()
         End Using
     End Function
 
@@ -269,15 +269,15 @@ Friend NotInheritable Class InstallEngine
         Using resp = Await http.GetAsync(url, HttpCompletionOption.ResponseHeadersRead, ct).ConfigureAwait(False)
             resp.EnsureSuccessStatusCode()
             Dim total = If(resp.Content.Headers.ContentLength, -1L)
-            Using src = Await resp.Content.ReadAsStreamAsync(ct).ConfigureAwait(False),
+            Using src = Await resp.Content.ReadAsStreamAsync().ConfigureAwait(False),
                   dst As New FileStream([partial], FileMode.Create, FileAccess.Write, FileShare.None, 256 * 1024, True)
                 Dim buf(262143) As Byte
                 Dim got As Long = 0
                 Dim lastPct = -1
                 Do
-                    Dim n = Await src.ReadAsync(buf.AsMemory(0, buf.Length), ct).ConfigureAwait(False)
+                    Dim n = Await src.ReadAsync(buf, 0, buf.Length, ct).ConfigureAwait(False)
                     If n <= 0 Then Exit Do
-                    Await dst.WriteAsync(buf.AsMemory(0, n), ct).ConfigureAwait(False)
+                    Await dst.WriteAsync(buf, 0, n, ct).ConfigureAwait(False)
                     got += n
                     Dim pct = If(total > 0, CInt(got * 100 \ total), 0)
                     If pct <> lastPct Then
@@ -287,7 +287,8 @@ Friend NotInheritable Class InstallEngine
                 Loop
             End Using
         End Using
-        File.Move([partial], destPath, True)
+        TryDelete(destPath)
+        File.Move([partial], destPath)
     End Function
 
     Public Shared Async Function FetchManifestAsync(host As String, ct As Threading.CancellationToken) As Task(Of Manifest)
@@ -295,7 +296,11 @@ Friend NotInheritable Class InstallEngine
         Using http As New HttpClient()
             http.Timeout = TimeSpan.FromMinutes(5)
             http.DefaultRequestHeaders.CacheControl = New CacheControlHeaderValue With {.NoCache = True}
-            Dim json = Await http.GetStringAsync(url, ct).ConfigureAwait(False)
+            Dim json As String
+            Using resp = Await http.GetAsync(url, ct).ConfigureAwait(False)
+                resp.EnsureSuccessStatusCode()
+                json = Await resp.Content.ReadAsStringAsync().ConfigureAwait(False)
+            End Using
             Dim opts As New JsonSerializerOptions With {.PropertyNameCaseInsensitive = True}
             Dim fetched = JsonSerializer.Deserialize(Of Manifest)(json, opts)
             If fetched Is Nothing OrElse fetched.Files Is Nothing OrElse fetched.Files.Count = 0 Then

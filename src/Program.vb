@@ -1,7 +1,6 @@
 Module Program
     <STAThread>
     Sub Main(args As String())
-        Application.SetHighDpiMode(HighDpiMode.PerMonitorV2)
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
 
@@ -37,9 +36,21 @@ Module Program
             ' requested client size.
             Using bmp As New Drawing.Bitmap(form.Width, form.Height)
                 form.DrawToBitmap(bmp, New Drawing.Rectangle(0, 0, form.Width, form.Height))
+                ' Mono's DrawToBitmap paints only the form itself, so each visible control is
+                ' drawn on top at its place in the window.
+                DrawChildren(form, form, bmp)
                 bmp.Save(outPath, Drawing.Imaging.ImageFormat.Png)
             End Using
             form.Close()
         End Using
+    End Sub
+
+    Private Sub DrawChildren(form As Form, parent As Control, bmp As Drawing.Bitmap)
+        For Each c As Control In parent.Controls
+            If Not c.Visible Then Continue For
+            Dim p = c.PointToScreen(Drawing.Point.Empty)
+            c.DrawToBitmap(bmp, New Drawing.Rectangle(p.X - form.Left, p.Y - form.Top, c.Width, c.Height))
+            DrawChildren(form, c, bmp)
+        Next
     End Sub
 End Module
