@@ -105,10 +105,18 @@ Partial Public Class MainForm
             CType(FieldLabel("Install folder"), Control),
             InputWithButton(_pathBox, _browseBtn, AddressOf OnBrowseInstall),
             CType(Spacer(10), Control),
+            CType(Section("Source"), Control),
+            CType(FieldLabel("Update host"), Control),
+            StyleTextBox(_hostBox),
+            Check(_useLocal, "Install from local export folder"),
+            InputWithButton(_localBox, _browseLocalBtn, AddressOf OnBrowseLocal),
+            CType(Spacer(10), Control),
             CType(Section("Options"), Control),
             ShortcutRow(),
             Check(_launchWhenDone, "Launch RECLAIM when finished")
         }
+
+        AddHandler _useLocal.CheckedChanged, Sub() UpdateSourceEnabled()
 
         For i = 0 To rows.Count - 1
             Dim c = rows(i)

@@ -2,7 +2,7 @@ Public Class ShotTests
     <Fact>
     Public Sub ShotWritesTheWindowWithItsControlsAtTheAskedSize()
         Dim outPath = Path.Combine(Path.GetTempPath(), $"shot-{Guid.NewGuid():N}.png")
-        Program.Main({"--shot", outPath, "640", "500"})
+        UiThread.Run(Sub() Program.Main({"--shot", outPath, "640", "500"}))
         Using bmp As New Bitmap(outPath)
             ' The PNG spans the frame too, so it is a little larger than the client size.
             Assert.InRange(bmp.Width, 640, 700)
