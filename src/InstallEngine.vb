@@ -287,7 +287,6 @@ Friend NotInheritable Class InstallEngine
                 Loop
             End Using
         End Using
-        TryDelete(destPath)
         File.Move([partial], destPath)
     End Function
 
