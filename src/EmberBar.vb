@@ -27,6 +27,7 @@ Friend NotInheritable Class EmberBar
         Set(value As Integer)
             ' The floor of 1 keeps the division in OnPaint from ever dividing by zero.
             _max = Math.Max(1, value)
+            _value = Math.Min(_value, _max)
             Invalidate()
         End Set
     End Property

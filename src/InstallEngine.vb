@@ -68,6 +68,7 @@ Friend NotInheritable Class InstallEngine
                 End If
 
                 Dim stagedPath = CombineInside(stageDir, entry.Name)
+                Directory.CreateDirectory(Path.GetDirectoryName(stagedPath))
                 Dim downloadUrl = filesBase & entry.Url.TrimStart("/"c)
                 progress?.Report(New ProgressInfo With {
                     .Status = $"Downloading {entry.Name}…",
@@ -97,6 +98,7 @@ Friend NotInheritable Class InstallEngine
                     .FileName = entry.Name, .FileIndex = fileIndex,
                     .FileCount = remoteManifest.Files.Count, .Percent = 100
                 })
+                Directory.CreateDirectory(Path.GetDirectoryName(finalPath))
                 AtomicReplace(stagedPath, finalPath)
             Next
         End Using
@@ -115,7 +117,12 @@ Friend NotInheritable Class InstallEngine
             fileIndex += 1
             Dim src = Path.Combine(sourceDir, entry.Name)
             If Not File.Exists(src) Then Throw New FileNotFoundException($"Missing source file: {src}")
+            If Not String.IsNullOrEmpty(entry.Sha256) AndAlso
+               Not String.Equals(Sha256File(src), entry.Sha256, StringComparison.Ordinal) Then
+                Throw New InvalidOperationException($"Checksum mismatch on {entry.Name}.")
+            End If
             Dim dest = CombineInside(installDir, entry.Name)
+            Directory.CreateDirectory(Path.GetDirectoryName(dest))
             progress?.Report(New ProgressInfo With {
                 .Status = $"Copying {entry.Name}…",
                 .FileName = entry.Name, .FileIndex = fileIndex,
@@ -248,7 +255,7 @@ Friend NotInheritable Class InstallEngine
             .UseShellExecute = False, .CreateNoWindow = True}
         Using p = Process.Start(psi)
             If p Is Nothing Then Throw New InvalidOperationException("Could not start PowerShell for shortcut.")
-            p.WaitForExit(15000)
+            If Not p.WaitForExit(15000) Then Throw New TimeoutException("Shortcut creation timed out.")
             If p.ExitCode <> 0 Then Throw New InvalidOperationException("Shortcut creation failed (exit " & p.ExitCode & ").")
         End Using
     End Sub

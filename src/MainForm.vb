@@ -504,14 +504,18 @@ Partial Public Class MainForm
             Else
                 versionLabel = Await InstallEngine.InstallFromHostAsync(_hostBox.Text.Trim(), installDir, progress, _cts.Token)
             End If
+            ' Progress reports are posted, and an engine that finishes before it is awaited leaves
+            ' them queued. They are applied here so none overwrites the final status.
+            Application.DoEvents()
 
             ' A failed shortcut does not fail the install. The exception is caught locally so
-            ' versionLabel and the success path still run.
+            ' versionLabel and the success path still run, and the warning stays in the detail line.
+            Dim shortcutWarning As String = Nothing
             If _desktopShortcut.Checked Then
                 Try
                     InstallEngine.CreateDesktopShortcut(installDir, "RECLAIM")
                 Catch ex As Exception
-                    _detail.Text = "Shortcut warning: " & ex.Message
+                    shortcutWarning = "Shortcut warning: " & ex.Message
                 End Try
             End If
 
@@ -526,7 +530,7 @@ Partial Public Class MainForm
 
             _status.Text = $"Installed RECLAIM v{versionLabel}"
             _status.ForeColor = Good
-            _detail.Text = installDir
+            _detail.Text = If(shortcutWarning, installDir)
             _bar.Value = 100
 
             If _launchWhenDone.Checked Then
@@ -547,10 +551,12 @@ Partial Public Class MainForm
                                 "Install complete", MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
         Catch ex As OperationCanceledException
+            Application.DoEvents()
             _status.Text = "Cancelled"
             _status.ForeColor = Muted
             _detail.Text = "No files were finalized."
         Catch ex As Exception
+            Application.DoEvents()
             _status.Text = "Install failed"
             _status.ForeColor = Color.FromArgb(220, 90, 70)
             _detail.Text = ex.Message

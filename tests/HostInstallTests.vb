@@ -10,21 +10,22 @@ Public Class HostInstallTests
 
     <Fact>
     Public Async Function InstallsEveryFileTheHostServes() As Task
-        Dim game = Bytes(300000), pack = Bytes(700000)
+        Dim game = Bytes(300000), pack = Bytes(700000), world = Bytes(5000)
         Dim dest = NewDir()
         Using host As New TestHost()
-            host.Publish("1.4.2", ("RECLAIM.exe", game, Nothing), ("RECLAIM.pck", pack, Nothing))
+            host.Publish("1.4.2", ("RECLAIM.exe", game, Nothing), ("RECLAIM.pck", pack, Nothing), ("data/maps/world.pck", world, Nothing))
             Dim progress As New Recorder()
             Dim version = Await InstallEngine.InstallFromHostAsync(host.Url, dest, progress, CancellationToken.None)
 
             Assert.Equal("1.4.2", version)
             Assert.Equal(game, File.ReadAllBytes(Path.Combine(dest, "RECLAIM.exe")))
             Assert.Equal(pack, File.ReadAllBytes(Path.Combine(dest, "RECLAIM.pck")))
+            Assert.Equal(world, File.ReadAllBytes(Path.Combine(dest, "data", "maps", "world.pck")))
             Assert.False(Directory.Exists(Path.Combine(dest, ".install_stage")))
             Dim marker = ReadMarker(dest)
             Assert.Equal("1.4.2", marker.GetProperty("version").GetString())
             Assert.Equal(host.Url, marker.GetProperty("source").GetString())
-            Assert.Contains(progress.Reports, Function(p) p.Status = "Installing RECLAIM.pck…" AndAlso p.FileIndex = 2 AndAlso p.FileCount = 2)
+            Assert.Contains(progress.Reports, Function(p) p.Status = "Installing RECLAIM.pck…" AndAlso p.FileIndex = 2 AndAlso p.FileCount = 3)
             Assert.Contains(progress.Reports, Function(p) p.BytesTotal = pack.Length AndAlso p.BytesReceived = pack.Length)
         End Using
     End Function

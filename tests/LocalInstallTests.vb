@@ -8,14 +8,17 @@ Public Class LocalInstallTests
         File.WriteAllText(Path.Combine(src, "RECLAIM.exe"), "game")
         File.WriteAllText(Path.Combine(src, "RECLAIM.pck"), "pack")
         File.WriteAllText(Path.Combine(src, "notes.txt"), "not listed")
+        Directory.CreateDirectory(Path.Combine(src, "data"))
+        File.WriteAllText(Path.Combine(src, "data", "world.pck"), "world")
         File.WriteAllText(Path.Combine(src, "manifest.json"),
-            "{""version"": ""3.1"", ""files"": [{""name"": ""RECLAIM.exe""}, {""name"": ""RECLAIM.pck""}]}")
+            "{""version"": ""3.1"", ""files"": [{""name"": ""RECLAIM.exe""}, {""name"": ""RECLAIM.pck""}, {""name"": ""data/world.pck""}]}")
 
         Dim version = Await InstallEngine.InstallFromFolderAsync(src, dest, New Recorder(), CancellationToken.None)
 
         Assert.Equal("3.1", version)
         Assert.Equal("game", File.ReadAllText(Path.Combine(dest, "RECLAIM.exe")))
         Assert.Equal("pack", File.ReadAllText(Path.Combine(dest, "RECLAIM.pck")))
+        Assert.Equal("world", File.ReadAllText(Path.Combine(dest, "data", "world.pck")))
         Assert.False(File.Exists(Path.Combine(dest, "notes.txt")))
         Dim marker = ReadMarker(dest)
         Assert.Equal("3.1", marker.GetProperty("version").GetString())

@@ -33,8 +33,6 @@ Public Class WindowTests
             Find(Of CheckBox)(form, "Desktop shortcut").Checked = False
             Find(Of CheckBox)(form, "Start menu shortcuts").Checked = False
             Find(Of CheckBox)(form, "Launch RECLAIM when finished").Checked = True
-            ' Every status line is kept: under a test's message loop Mono may run a late progress
-            ' callback after the final status.
             Dim status = Find(Of Label)(form, "Ready.")
             AddHandler status.TextChanged, Sub() statuses.Add(status.Text)
 
@@ -54,7 +52,7 @@ Public Class WindowTests
             Application.Run(form)
         End Using
 
-        Assert.Contains("Installed RECLAIM vlocal", statuses)
+        Assert.Equal("Installed RECLAIM vlocal", statuses.Last())
         Assert.Equal("local:" & src, ReadMarker(dest).GetProperty("source").GetString())
         Assert.Contains("RECLAIM ran in " & dest, File.ReadAllText(ran))
     End Sub
