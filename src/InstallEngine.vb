@@ -118,7 +118,7 @@ Friend NotInheritable Class InstallEngine
             Dim src = Path.Combine(sourceDir, entry.Name)
             If Not File.Exists(src) Then Throw New FileNotFoundException($"Missing source file: {src}")
             If Not String.IsNullOrEmpty(entry.Sha256) AndAlso
-               Not String.Equals(Sha256File(src), entry.Sha256, StringComparison.Ordinal) Then
+               Not String.Equals(Await Task.Run(Function() Sha256File(src), ct).ConfigureAwait(False), entry.Sha256, StringComparison.Ordinal) Then
                 Throw New InvalidOperationException($"Checksum mismatch on {entry.Name}.")
             End If
             Dim dest = CombineInside(installDir, entry.Name)
