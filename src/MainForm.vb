@@ -102,16 +102,16 @@ Partial Public Class MainForm
         root.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100F))
 
         Dim rows As New List(Of Control) From {
-            CType(FieldLabel("Install folder"), Control),
+            FieldLabel("Install folder"),
             InputWithButton(_pathBox, _browseBtn, AddressOf OnBrowseInstall),
-            CType(Spacer(10), Control),
-            CType(Section("Source"), Control),
-            CType(FieldLabel("Update host"), Control),
+            Spacer(10),
+            Section("Source"),
+            FieldLabel("Update host"),
             StyleTextBox(_hostBox),
             Check(_useLocal, "Install from local export folder"),
             InputWithButton(_localBox, _browseLocalBtn, AddressOf OnBrowseLocal),
-            CType(Spacer(10), Control),
-            CType(Section("Options"), Control),
+            Spacer(10),
+            Section("Options"),
             ShortcutRow(),
             Check(_launchWhenDone, "Launch RECLAIM when finished")
         }
@@ -386,7 +386,7 @@ Partial Public Class MainForm
             ' adds its Percent, then the sum is averaged over FileCount. For file 2 of 4 at 50%,
             ' (1*100 + 50) / 4 = 37.5, which CInt rounds to 38. Math.Max keeps the divisor at
             ' least 1.
-            Dim overall = CInt(CDbl((p.FileIndex - 1) * 100 + p.Percent) / Math.Max(p.FileCount, 1))
+            Dim overall = CInt(((p.FileIndex - 1) * 100 + p.Percent) / Math.Max(p.FileCount, 1))
             ' Clamped to 0..100 so an out-of-range index or percent cannot push the bar past its
             ' ends.
             _bar.Value = Math.Max(0, Math.Min(100, overall))
