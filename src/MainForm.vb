@@ -534,7 +534,7 @@ Partial Public Class MainForm
             _bar.Value = 100
 
             If _launchWhenDone.Checked Then
-                Dim exe = IO.Path.Combine(installDir, "RECLAIM.exe")
+                Dim exe = IO.Path.Combine(installDir, InstallEngine.GameExeName)
                 ' If RECLAIM.exe is missing nothing is launched, and the completion message box is
                 ' skipped too, because it sits in the Else branch.
                 If File.Exists(exe) Then
